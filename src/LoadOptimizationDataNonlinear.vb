@@ -13,7 +13,7 @@ Friend Class LoadOptimizationDataNonlinear
     End Property
 
     ''' <summary>
-    ''' Keeps only cases whose initialCaseType is 1. Returns an empty array, never Nothing, when
+    ''' Keeps only cases whose loadCaseSubType is 1. Returns an empty array, never Nothing, when
     ''' none qualify. BaseLoadCaseName is filled only while it is still Nothing, so an earlier
     ''' choice survives later calls.
     ''' </summary>
@@ -32,7 +32,7 @@ Friend Class LoadOptimizationDataNonlinear
 
         ' load case properties
         Dim loadPatternType As eLoadPatternType
-        Dim initialCaseType As Integer
+        Dim loadCaseSubType As Integer
         Dim SVBehavior As Integer
         Dim vectorActivation As Integer
 
@@ -45,9 +45,9 @@ Friend Class LoadOptimizationDataNonlinear
 
             For Each loadCasesName As String In loadCasesNames
                 ' get all properties that define the load case
-                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, initialCaseType, loadPatternType, SVBehavior, vectorActivation)
+                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, loadCaseSubType, loadPatternType, SVBehavior, vectorActivation)
                 ' type 1 = nonlinear static (i.e., nonstaged construction)
-                If initialCaseType = 1 Then
+                If loadCaseSubType = 1 Then
                     loadCasesNamesList.Add(loadCasesName)
                 End If
             Next

@@ -14,7 +14,7 @@ Friend Class LoadOptimizationDataStaged
 
     ''' <summary>
     ''' Uses the same NonlinearStatic name list as the plain nonlinear variant but keeps cases
-    ''' whose initialCaseType is 2. Returns an empty array, never Nothing, when none qualify.
+    ''' whose loadCaseSubType is 2. Returns an empty array, never Nothing, when none qualify.
     ''' BaseLoadCaseName is filled only while it is still Nothing.
     ''' </summary>
     Public Overrides Function RetrieveLoadCases(ByRef plugin As cPlugin) As String()
@@ -32,7 +32,7 @@ Friend Class LoadOptimizationDataStaged
 
         ' load case properties
         Dim loadPatternType As eLoadPatternType
-        Dim initialCaseType As Integer
+        Dim loadCaseSubType As Integer
         Dim SVBehavior As Integer
         Dim vectorActivation As Integer
 
@@ -45,9 +45,9 @@ Friend Class LoadOptimizationDataStaged
 
             For Each loadCasesName As String In loadCasesNames
                 ' get all properties that define the load case
-                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, initialCaseType, loadPatternType, SVBehavior, vectorActivation)
+                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, loadCaseSubType, loadPatternType, SVBehavior, vectorActivation)
                 ' type 2 = staged construction
-                If initialCaseType = 2 Then
+                If loadCaseSubType = 2 Then
                     loadCasesNamesList.Add(loadCasesName)
                 End If
             Next
