@@ -33,8 +33,8 @@ Friend Class LoadOptimizationDataStaged
         ' load case properties
         Dim loadPatternType As eLoadPatternType
         Dim loadCaseSubType As Integer
-        Dim SVBehavior As Integer
-        Dim vectorActivation As Integer
+        Dim designTypeOption As Integer
+        Dim auto As Integer
 
         '### Execution ###
 
@@ -45,7 +45,7 @@ Friend Class LoadOptimizationDataStaged
 
             For Each loadCasesName As String In loadCasesNames
                 ' get all properties that define the load case
-                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, loadCaseSubType, loadPatternType, SVBehavior, vectorActivation)
+                returnCode = plugin.sapModel.LoadCases.GetTypeOAPI_1(loadCasesName, loadCaseType, loadCaseSubType, loadPatternType, designTypeOption, auto)
                 ' type 2 = staged construction
                 If loadCaseSubType = 2 Then
                     loadCasesNamesList.Add(loadCasesName)
