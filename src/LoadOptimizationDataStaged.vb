@@ -239,22 +239,22 @@ Friend Class LoadOptimizationDataStaged
         returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.GetStageDefinitions_1(sourceLoadCase, nofStages, nofOps, vary, objTypes, objNames)
         returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.SetStageDefinitions_1(destinationLoadCase, nofStages, nofOps, vary, objTypes, objNames)
 
-        ' With no stages, no stage data is copied. The cap arrays are shared by all stages and
-        ' read again for each stage before being written.
+        ' With no stages, no stage data is copied. The stage data arrays are shared by all
+        ' stages and read again for each stage before being written.
         If nofStages > 0 Then
             Dim stage As Integer
-            Dim capCt As Integer
-            Dim capTypes() As Integer
-            Dim capObjTypes() As String
-            Dim capNames() As String
-            Dim capAges() As Integer
-            Dim capLTypes() As String
-            Dim capLPatterns() As String
-            Dim capFacs() As Double
+            Dim operationCount As Integer
+            Dim operationTypes() As Integer
+            Dim objectTypes() As String
+            Dim objectNames() As String
+            Dim ages() As Integer
+            Dim loadTypes() As String
+            Dim loadPatternNames() As String
+            Dim scaleFactors() As Double
 
             For stage = 1 To nofStages
-                returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.GetStageData_1(sourceLoadCase, stage, capCt, capTypes, capObjTypes, capNames, capAges, capLTypes, capLPatterns, capFacs)
-                returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.SetStageData_1(destinationLoadCase, stage, capCt, capTypes, capObjTypes, capNames, capAges, capLTypes, capLPatterns, capFacs)
+                returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.GetStageData_1(sourceLoadCase, stage, operationCount, operationTypes, objectTypes, objectNames, ages, loadTypes, loadPatternNames, scaleFactors)
+                returnCode = plugin.sapModel.LoadCases.StaticNonlinearStaged.SetStageData_1(destinationLoadCase, stage, operationCount, operationTypes, objectTypes, objectNames, ages, loadTypes, loadPatternNames, scaleFactors)
             Next
         End If
 
